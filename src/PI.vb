@@ -172,10 +172,10 @@ Public Class PI
             End Try
         Next
 
-        ' The empty total placeholder is removed before the header is attached, so the header sent
-        ' on carries no total value.
+        ' The empty total placeholder gives way to the sum of the line totals, in its position,
+        ' before the header is attached.
         Dim xmlOriginalEmptyStockTotal = xmlTransactionHeader.Elements("THTotValueTIF").Single
-        xmlOriginalEmptyStockTotal.Remove()
+        xmlOriginalEmptyStockTotal.ReplaceWith(New XElement("THTotValueTIF", _TotalLineValue))
 
         ' The capacity matches the three entries added below.
         Dim oDictionary As New Dictionary(Of String, XElement)(3)

@@ -43,8 +43,8 @@ Public Class PITests
         Dim xmlTransaction = xmlData("Transaction2")
         Assert.Equal("P", xmlTransaction.Element("Ledger").Value)
         Dim oHeader = xmlTransaction.Element("TransactionHeader")
-        Assert.Equal({"THTranCode", "THDate", "THExtRef", "THCSCode", "THCurrency", "THExchRate"}, oHeader.Elements.Select(Function(x) x.Name.LocalName))
-        Assert.Equal({"PI", Date.Today.ToString("yyyy-MM-dd"), "", "SUP01", "EUR", "1.25"}, oHeader.Elements.Select(Function(x) x.Value))
+        Assert.Equal({"THTranCode", "THDate", "THExtRef", "THCSCode", "THTotValueTIF", "THCurrency", "THExchRate"}, oHeader.Elements.Select(Function(x) x.Name.LocalName))
+        Assert.Equal({"PI", Date.Today.ToString("yyyy-MM-dd"), "", "SUP01", "115", "EUR", "1.25"}, oHeader.Elements.Select(Function(x) x.Value))
         Dim oLine = xmlTransaction.Element("TransactionLines").Elements("Item").First
         Assert.Equal("ST001", oLine.Attribute("OrigICDERefCode").Value)
         Assert.Equal({"0000", "<Update>", "MAIN", "10", "7.5"}, oLine.Elements.Select(Function(x) x.Value))
