@@ -168,7 +168,7 @@ Public Class PI
                 TransactionLines.Add(xmlTransactionLine)
 
             Catch ex As SVBeautyException
-                RaiseEvent LogMessage(Me, ex.e)
+                RaiseEvent LogMessage(Me, ex.Message)
             End Try
         Next
 
