@@ -38,17 +38,16 @@ Public Class PI
 
     Private _ContextMenuStrip As System.Windows.Forms.ContextMenuStrip = Nothing
 
-    Public Overloads Function PreProcessData(ByVal oDataStream As System.IO.StreamReader, ByVal oDataStream2 As System.IO.StreamReader, ByVal SupplierCode As String) As Dictionary(Of String, XElement) Implements IInterCompanyDataExchangePreProcessor.PreProcess
+    Public Function PreProcessData(ByVal oDataStream As System.IO.StreamReader, ByVal oDataStream2 As System.IO.StreamReader, ByVal SupplierCode As String) As Dictionary(Of String, XElement) Implements IInterCompanyDataExchangePreProcessor.PreProcess
         If oDataStream Is Nothing Then Throw New Exception("DataStream is empty!")
 
-        Dim xmlData As Dictionary(Of String, System.Xml.Linq.XElement)
         If oDataStream IsNot Nothing Then
             ' The reader's contents are never read. The file is reopened by path, so only a stream
             ' backed by a FileStream (matched by type name) is accepted.
             If oDataStream.BaseStream.GetType.Name.ToUpperInvariant = GetType(System.IO.FileStream).Name.ToUpperInvariant Then
                 Dim oFileInfo As New System.IO.FileInfo(CType(oDataStream.BaseStream, System.IO.FileStream).Name)
                 If oFileInfo.Extension.Equals(".xlsx", StringComparison.InvariantCultureIgnoreCase) Then
-                    xmlData = PreProcessStockData(oFileInfo.FullName, SupplierCode)
+                    Return PreProcessStockData(oFileInfo.FullName, SupplierCode)
                 Else
                     Throw New NotImplementedException("Files of extension type '{0}' are not implemented!".FormatWith(oFileInfo.Extension))
                 End If
@@ -59,8 +58,6 @@ Public Class PI
         Else
             Throw New myAppException("No import file!")
         End If
-
-        Return xmlData
 
     End Function
 
@@ -108,7 +105,7 @@ Public Class PI
             .Add(New XElement("THExchRate", _ExchangeRate))
         End With
 
-        Dim _TotalLineValue As Decimal = 0.0
+        Dim _TotalLineValue As Decimal = 0
 
         Dim TransactionLines As New XElement("TransactionLines")
         Dim xmlStockBC = New XElement("StockBC", "")
@@ -174,8 +171,7 @@ Public Class PI
 
         ' The empty total placeholder gives way to the sum of the line totals, in its position,
         ' before the header is attached.
-        Dim xmlOriginalEmptyStockTotal = xmlTransactionHeader.Elements("THTotValueTIF").Single
-        xmlOriginalEmptyStockTotal.ReplaceWith(New XElement("THTotValueTIF", _TotalLineValue))
+        xmlTransactionHeader.Elements("THTotValueTIF").Single.ReplaceWith(New XElement("THTotValueTIF", _TotalLineValue))
 
         ' The capacity matches the three entries added below.
         Dim oDictionary As New Dictionary(Of String, XElement)(3)
